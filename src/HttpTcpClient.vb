@@ -113,6 +113,8 @@ Public Class HttpTcpClient
                     If IsNothing(_Result.Html) Then
                         _Result.Html = "NULL"
                     End If
+                    If ._ThreadOnindex = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
+                    If Not IsNothing(_HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent.Invoke(_Result)
                 Else
 
                     SocketSendReceiveSok(_Result)
