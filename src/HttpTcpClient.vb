@@ -230,6 +230,7 @@ Public Class HttpTcpClient
             ' Cookies are stored with the request's host as their domain; when no header was
             ' found, the marker text contains no Set-Cookie and nothing is stored.
             RefreshCookieList(_Result.HeaderText, _httptask.URI.Host)
+            _Result.Cookie = GetCookieString(_httptask.URI.Host)
             ' The header test is case-sensitive and needs exactly one space after the colon; an
             ' empty body is never unzipped.
             If Not IsNothing(_Result.HeaderText) AndAlso _Result.HeaderText <> "" AndAlso Regex.Match(_Result.HeaderText, "(?<=Content-Encoding: )gzip").Success AndAlso Not IsNothing(GetbodyText) AndAlso GetbodyText.Length > 0 Then
@@ -307,9 +308,9 @@ Public Class HttpTcpClient
                 sb.AppendFormat("Content-Type: {0}" & vbCrLf, .ContentType)
             End If
             sb.AppendFormat("Accept-Encoding: {0}" & vbCrLf, "gzip, deflate")
-            sb.AppendFormat("Host: {0}" & vbCrLf, .URI.Host)
+            sb.AppendFormat("Host: {0}", .URI.Host)
             If .URI.Port <> 80 Then
-                sb.AppendFormat("Host: {0}" & vbCrLf, .URI.Port.ToString)
+                sb.AppendFormat(":{0}", .URI.Port.ToString)
             End If
             sb.Append(vbCrLf)
             If .Method.ToUpper = "POST" AndAlso Not String.IsNullOrEmpty(.Postdata) Then
@@ -383,10 +384,9 @@ Public Class HttpTcpClient
                 End While
             End If
             If Not String.IsNullOrEmpty(_CookieString) Then
-                ' The CRLF appended next ends this line; with no cookies it forms an empty line on
-                ' its own.
-                sb.AppendFormat("Cookie: {0}", _CookieString)
+                sb.AppendFormat("Cookie: {0}" & vbCrLf, _CookieString)
             End If
+            ' The blank line that ends the header, before the post data.
             sb.Append(vbCrLf)
             If Not String.IsNullOrEmpty(.Postdata) Then sb.Append(.Postdata)
             Return Encode.GetBytes(sb.ToString)

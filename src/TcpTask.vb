@@ -15,8 +15,8 @@ Friend Class TcpTask
     ''' event. StartTask begins the connect and then waits up to the task timeout. Every callback
     ''' path ends by setting the event, either once the reply is complete or on any failure. Receive
     ''' progress is kept in the three length properties, and the results are written directly into
-    ''' HttpResult. After the wait, the socket is closed, the delegate is invoked asynchronously and
-    ''' the object disposes itself, so each instance runs one task only.
+    ''' HttpResult. After the wait, the socket is closed, the delegate is invoked before StartTask
+    ''' returns and the object disposes itself, so each instance runs one task only.
     ''' </summary>
     Private disposed As Boolean = False
     ''' <summary>
@@ -54,8 +54,7 @@ Friend Class TcpTask
 
 
     ''' <summary>
-    ''' Invoked through BeginInvoke, so the receiver runs on a thread-pool thread while StartTask
-    ''' carries on to dispose the instance.
+    ''' Invoked on StartTask's thread, so the reply is parsed before StartTask returns.
     ''' </summary>
     Public Delegate Sub OnResponseReturnDelegate(ByRef _Result As HttpResult, ByVal _ResponseText As String)
     Public Property SendHeaderByte As Byte()
@@ -101,13 +100,13 @@ Friend Class TcpTask
                     client.Close()
                     ' Runs on failed connects as well, and in that case Html holds the failure
                     ' message.
-                    If IsNothing(Me.OnResponseReturnEx) = False Then Call Me.OnResponseReturnEx.BeginInvoke(Me.HttpResult, Me.HttpResult.Html, Nothing, Nothing)
+                    If IsNothing(Me.OnResponseReturnEx) = False Then Call Me.OnResponseReturnEx.Invoke(Me.HttpResult, Me.HttpResult.Html)
                 End With
 
             End Using
         Catch ex As Exception
             Me.HttpResult.Html = "建立连接失败：" & ex.Message & vbCrLf
-            If IsNothing(Me.OnResponseReturnEx) = False Then Call Me.OnResponseReturnEx.BeginInvoke(Me.HttpResult, Me.HttpResult.Html, Nothing, Nothing)
+            If IsNothing(Me.OnResponseReturnEx) = False Then Call Me.OnResponseReturnEx.Invoke(Me.HttpResult, Me.HttpResult.Html)
         End Try
         ' Runs after both the success and the failure paths, so StartTask cannot be repeated on
         ' the same instance.
@@ -187,7 +186,9 @@ Friend Class TcpTask
             Me.HttpResult.ResultByte = state.stream.ToArray
             Me.HttpResult.Html = New String(Me.Encode.GetChars(state.stream.ToArray))
 
-            If ReceiveContentLength = -1 Then
+            ' The total is known once the header's blank line has arrived.
+            Dim headerEnd As Integer = Me.HttpResult.Html.IndexOf(vbCrLf & vbCrLf)
+            If ReceiveContentLength = -1 AndAlso headerEnd >= 0 Then
                 Dim m As Match = Regex.Match(Me.HttpResult.Html, "Content-Length:([^\r|^\n]*)")
                 If m.Success = True Then
                     If m.Groups("1").Value = "" Then
@@ -195,7 +196,7 @@ Friend Class TcpTask
                         ' the matched header line are used.
                         ReceiveContentLength = "" & Regex.Match(m.Value, "\d+").Value
                     Else
-                        ReceiveContentLength = "Content-Length:" + IIf(String.IsNullOrEmpty(m.Groups("1").Value), "", m.Groups("1").Value)
+                        ReceiveContentLength = m.Groups("1").Value
                     End If
                     ' A zero or negative length falls back to the number of bytes received in this
                     ' read.
@@ -203,10 +204,9 @@ Friend Class TcpTask
                         ReceiveContentLength = bytesReceive
                     End If
 
-                    ' For example, the matched line "Content-Length: 1000" is 20 bytes, which
-                    ' gives a total of 1020, and reading continues until ReceiveLength reaches
-                    ' that total.
-                    ReceiveTotalLength = (Me.Encode.GetBytes(m.Value).Length + ReceiveContentLength)
+                    ' For example, a 200-byte header (with its blank line) and "Content-Length: 1000"
+                    ' give a total of 1200, and reading continues until ReceiveLength reaches it.
+                    ReceiveTotalLength = (Me.Encode.GetBytes(Me.HttpResult.Html.Substring(0, headerEnd + 4)).Length + ReceiveContentLength)
                 End If
             End If
 
