@@ -167,6 +167,10 @@ Public Class HttpTcpClient
                 .Encode = Encode
             End If
             .SendHeaderByte = GetHeaderBytes(_Result.HttpTaskSource)
+            If IsProxied(_Result.HttpTaskSource) Then
+                .ProxyIP = proxy_ip
+                .ProxyPort = proxy_port
+            End If
             If Not String.IsNullOrEmpty(_Result.HttpTaskSource.Postdata) Then
                 .SendPostDataByte = Encode.GetBytes(_Result.HttpTaskSource.Postdata)
             End If
@@ -291,8 +295,9 @@ Public Class HttpTcpClient
     Private Function GetHeaderBytes(ByRef _HttpTask As HttpTask) As Byte()
         With _HttpTask
             Dim sb As New StringBuilder
-            ' PathAndQuery keeps only the path and query, e.g. "POST /a?b=1 HTTP/1.1".
-            sb.AppendFormat("{0} {1} HTTP/1.1" & vbCrLf, .Method, .URI.PathAndQuery)
+            ' PathAndQuery keeps only the path and query, e.g. "POST /a?b=1 HTTP/1.1"; a proxy is
+            ' sent the absolute URL.
+            sb.AppendFormat("{0} {1} HTTP/1.1" & vbCrLf, .Method, If(IsProxied(_HttpTask), .URI.AbsoluteUri, .URI.PathAndQuery))
             sb.AppendFormat("ACCEPT: {0}" & vbCrLf, IIf(Not String.IsNullOrEmpty(.Accept), .Accept, "image/gif, image/x-xbitmap, image/jpeg, image/pjpeg, application/x-silverlight, application/x-shockwave-flash, application/x-silverlight-2-b2, application/x-silverlight-2, application/x-ms-application, application/vnd.ms-xpsdocument,\\applGet\\catation/xaml+xml, application/vnd.ms-excel, application/vnd.ms-powerpoint, application/msword, */*"))
             If Not String.IsNullOrEmpty(.Referer) Then
                 sb.AppendFormat("Referer: {0}" & vbCrLf, .Referer)
@@ -513,6 +518,13 @@ Public Class HttpTcpClient
 #End Region
 
 #Region "端口代理"
+    ''' <summary>
+    ''' A request goes to the proxy when the client-wide proxy or the task's ProxyIsOpen is on and
+    ''' SetProxy has given the proxy's address.
+    ''' </summary>
+    Private Function IsProxied(ByVal _HttpTask As HttpTask) As Boolean
+        Return (isProxy OrElse _HttpTask.ProxyIsOpen) AndAlso Not String.IsNullOrEmpty(proxy_ip)
+    End Function
     ''' <summary>
     ''' An empty IP turns the client-wide proxy off; the credentials are stored either way.
     ''' </summary>

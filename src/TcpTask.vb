@@ -68,6 +68,9 @@ Friend Class TcpTask
     Private Property ReceiveTotalLength As Integer
     Private Property ReceiveLength As Integer
     Public Property Encode As Text.Encoding
+    ''' <summary>When set, the connection goes to this HTTP proxy instead of the URL's host.</summary>
+    Public Property ProxyIP As String
+    Public Property ProxyPort As Integer
     Public OnResponseReturnEx As OnResponseReturnDelegate
 
 
@@ -91,7 +94,7 @@ Friend Class TcpTask
                 With Me.HttpResult.HttpTaskSource.URI
                     client.ReceiveTimeout = Me.HttpResult.HttpTaskSource.ReadWriteTimeout
                     client.SendTimeout = Me.HttpResult.HttpTaskSource.Timeout
-                    client.BeginConnect(.Host, .Port, New AsyncCallback(AddressOf ConnectCallback), client)
+                    client.BeginConnect(If(String.IsNullOrEmpty(ProxyIP), .Host, ProxyIP), If(String.IsNullOrEmpty(ProxyIP), .Port, ProxyPort), New AsyncCallback(AddressOf ConnectCallback), client)
                     Me.HttpResult.Html = "正在尝试连接…… "
                     waitDone.Reset()
                     ' If the timeout elapses first, the client is closed anyway, and Html keeps
