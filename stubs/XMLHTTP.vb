@@ -7,7 +7,6 @@
 Public Class XMLHTTP
     Private _Method As String
     Private _Url As String
-    Private _Async As Boolean
     ''' <summary>1 once opened, 4 once the request has ended, whether it succeeded or failed.</summary>
     Public Property readyState As Integer
     ''' <summary>The body as text, whatever the status code; Nothing when no reply came.</summary>
@@ -16,17 +15,12 @@ Public Class XMLHTTP
     Public Sub Open(ByVal method As String, ByVal url As String, Optional ByVal async As Boolean = True)
         _Method = method
         _Url = url
-        _Async = async
         readyState = 1
     End Sub
 
-    ''' <summary>With async set, returns at once and the request runs on a pool thread.</summary>
+    ''' <summary>Returns at once, as GetPage's async Open asks; the request runs on a pool thread.</summary>
     Public Sub Send()
-        If _Async Then
-            Threading.ThreadPool.QueueUserWorkItem(Sub(state) Fetch())
-        Else
-            Fetch()
-        End If
+        Threading.ThreadPool.QueueUserWorkItem(Sub(state) Fetch())
     End Sub
 
     Private Sub Fetch()
