@@ -36,8 +36,6 @@ Public Class HttpTask
         End Get
     End Property
 
-    ''' <summary>Written by HttpTcpClient while it runs the task.</summary>
-    Public Property _ThreadOnindex As Integer
-    Public Property _startIndex As Integer
-    Public Property _ReceiveContentLength As Integer
+    ''' <summary>The replies counted so far by HttpTcpClient while it runs the task.</summary>
+    Public _ThreadOnindex As Integer
 End Class

@@ -7,11 +7,6 @@ Imports System.Net
 
 Public Class HttpTcpClient
     ''' <summary>
-    ''' Instance field, so every RefreshCookieList call on this client reuses it while walking the
-    ''' Set-Cookie lines of a response.
-    ''' </summary>
-    Private Match As Match
-    ''' <summary>
     ''' The cookie store is keyed by cookie name only, so a cookie set by one host replaces a
     ''' same-named cookie from another host; the Cookie's Domain is what GetCookieString and
     ''' CookieMatchesHost filter on.
@@ -55,17 +50,16 @@ Public Class HttpTcpClient
             If _HttpTaskHandles.ContainsKey(_HttpTask.TaskKey) Then
                 _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = True
 
-                ' Every thread receives the same HttpTask instance, and _ThreadOnindex is
-                ' overwritten on each pass, ending equal to ThreadRunCount, the value the
-                ' completion checks compare against. With a count of 0 the loop never runs and
-                ' IsBusy stays True.
+                ' Every thread receives the same HttpTask instance; _ThreadOnindex counts the
+                ' threads' replies, and the one that reaches ThreadRunCount clears IsBusy. With a
+                ' count of 0 the loop never runs and IsBusy stays True.
+                _HttpTask._ThreadOnindex = 0
                 For index = 1 To _HttpTask.ThreadRunCount
                     Dim t As New ParameterizedThreadStart(Sub(ByVal state As Object)
                                                               AcceptConnect(CType(state, HttpTask))
                                                           End Sub)
 
                     Dim th As New Thread(t)
-                    _HttpTask._ThreadOnindex = index
                     th.Start(_HttpTask)
                 Next
             End If
@@ -113,7 +107,7 @@ Public Class HttpTcpClient
                     If IsNothing(_Result.Html) Then
                         _Result.Html = "NULL"
                     End If
-                    If ._ThreadOnindex = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
+                    If Interlocked.Increment(._ThreadOnindex) = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
                     If Not IsNothing(_HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent.Invoke(_Result)
                 Else
 
@@ -140,11 +134,10 @@ Public Class HttpTcpClient
                     Loop
                 End If
             Catch ex As Exception
-                ' On any failure the handler is marked idle and the exception text is delivered to
-                ' TaskCompleteEvent as the Html of the result.
-                _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
+                ' On any failure the exception text is delivered to TaskCompleteEvent as the Html
+                ' of the result.
                 _Result.Html = "_HttpTask.Request Bug " & ex.Message
-                If ._ThreadOnindex = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
+                If Interlocked.Increment(._ThreadOnindex) = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
                 If Not IsNothing(_HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent.Invoke(_Result)
             End Try
         End With
@@ -166,7 +159,9 @@ Public Class HttpTcpClient
             Else
                 .Encode = Encode
             End If
-            .SendHeaderByte = GetHeaderBytes(_Result.HttpTaskSource)
+            SyncLock _CookiesList
+                .SendHeaderByte = GetHeaderBytes(_Result.HttpTaskSource)
+            End SyncLock
             If IsProxied(_Result.HttpTaskSource) Then
                 .ProxyIP = proxy_ip
                 .ProxyPort = proxy_port
@@ -196,6 +191,7 @@ Public Class HttpTcpClient
             ' below can still be applied.
             If IsNothing(_ResultByte) Then _ResultByte = Encode.GetBytes(_ResponseText)
             Dim GetbodyText As Byte() = Nothing
+            Dim _startIndex, _ReceiveContentLength As Integer
 
             Dim _httptask As HttpTask = _Result.HttpTaskSource
             ' The lazy pattern stops at the first blank line, so the match is the whole header
@@ -205,23 +201,23 @@ Public Class HttpTcpClient
             If HeaderMatched.Success Then
                 ' The body offset is the header's byte length under Encode; for an ASCII header it
                 ' equals the character count.
-                _httptask._startIndex = Encode.GetBytes(HeaderMatched.Value).Length
+                _startIndex = Encode.GetBytes(HeaderMatched.Value).Length
                 '截取返回内容
                 _Result.HeaderText = HeaderMatched.Value
                 '多少长度内容,最大不超过500k,
-                _httptask._ReceiveContentLength = IIf(HeaderMatched.Groups("Length").Value <> "", "500000" & HeaderMatched.Groups("Length").Value, 500000)
+                _ReceiveContentLength = IIf(HeaderMatched.Groups("Length").Value <> "", "500000" & HeaderMatched.Groups("Length").Value, 500000)
                 '没有长度的
-                If _httptask._ReceiveContentLength > _ResultByte.Length - _httptask._startIndex Then
+                If _ReceiveContentLength > _ResultByte.Length - _startIndex Then
                     ' Example: 1200 received bytes with a 200-byte header give a 1000-byte body
                     ' copied from offset 200, and _ReceiveContentLength becomes 1000.
-                    GetbodyText = New Byte(_ResultByte.Length - _httptask._startIndex - 1) {}
-                    _httptask._ReceiveContentLength = GetbodyText.Length
-                    Array.Copy(_ResultByte, _httptask._startIndex, GetbodyText, 0, GetbodyText.Length)
+                    GetbodyText = New Byte(_ResultByte.Length - _startIndex - 1) {}
+                    _ReceiveContentLength = GetbodyText.Length
+                    Array.Copy(_ResultByte, _startIndex, GetbodyText, 0, GetbodyText.Length)
                 Else
                     ' Reached only when at least 500000 body bytes follow the header; exactly
                     ' 500000 are copied.
-                    GetbodyText = New Byte(_httptask._ReceiveContentLength - 1) {}
-                    Array.Copy(_ResultByte, _httptask._startIndex, GetbodyText, 0, _httptask._ReceiveContentLength)
+                    GetbodyText = New Byte(_ReceiveContentLength - 1) {}
+                    Array.Copy(_ResultByte, _startIndex, GetbodyText, 0, _ReceiveContentLength)
                 End If
                 _Result.ResultByte = GetbodyText
                 _Result.Html = Encode.GetString(GetbodyText)
@@ -233,8 +229,10 @@ Public Class HttpTcpClient
 
             ' Cookies are stored with the request's host as their domain; when no header was
             ' found, the marker text contains no Set-Cookie and nothing is stored.
-            RefreshCookieList(_Result.HeaderText, _httptask.URI.Host)
-            _Result.Cookie = GetCookieString(_httptask.URI.Host)
+            SyncLock _CookiesList
+                RefreshCookieList(_Result.HeaderText, _httptask.URI.Host)
+                _Result.Cookie = GetCookieString(_httptask.URI.Host)
+            End SyncLock
             ' The header test is case-sensitive and needs exactly one space after the colon; an
             ' empty body is never unzipped.
             If Not IsNothing(_Result.HeaderText) AndAlso _Result.HeaderText <> "" AndAlso Regex.Match(_Result.HeaderText, "(?<=Content-Encoding: )gzip").Success AndAlso Not IsNothing(GetbodyText) AndAlso GetbodyText.Length > 0 Then
@@ -247,17 +245,13 @@ Public Class HttpTcpClient
                         _sm = New MemoryStream()
                         Dim quartetBuffer As Integer = 512
                         Dim tempBytes As Byte() = New Byte(quartetBuffer - 1) {}
-                        ' Reads in 512-byte chunks; the loop ends on a zero-length read or on any
-                        ' read that returns fewer than 512 bytes.
+                        ' Reads in 512-byte chunks until a zero-length read.
                         While True
                             Dim contentLength As Integer = compressedzipStream.Read(tempBytes, 0, quartetBuffer)
                             If contentLength = 0 Then
                                 Exit While
                             End If
                             _sm.Write(tempBytes, 0, contentLength)
-                            If contentLength < quartetBuffer Then
-                                Exit While
-                            End If
                         End While
                         GetbodyText = _sm.ToArray
                         _Result.ResultByte = GetbodyText
@@ -281,9 +275,9 @@ Public Class HttpTcpClient
             _Result.HeaderText &= "Cookie读取失败 " & ex.Message
         End Try
 
-        ' IsBusy is cleared only when _ThreadOnindex equals ThreadRunCount, while
-        ' TaskCompleteEvent is raised for every response that arrives.
-        If _Result.HttpTaskSource._ThreadOnindex = _Result.HttpTaskSource.ThreadRunCount Then _HttpTaskHandles(_Result.HttpTaskSource.TaskKey).IsBusy = False
+        ' IsBusy is cleared only by the reply that brings _ThreadOnindex to ThreadRunCount,
+        ' while TaskCompleteEvent is raised for every response that arrives.
+        If Interlocked.Increment(_Result.HttpTaskSource._ThreadOnindex) = _Result.HttpTaskSource.ThreadRunCount Then _HttpTaskHandles(_Result.HttpTaskSource.TaskKey).IsBusy = False
         If Not IsNothing(_HttpTaskHandles(_Result.HttpTaskSource.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_Result.HttpTaskSource.TaskKey).TaskCompleteEvent.Invoke(_Result)
     End Sub
 
@@ -364,8 +358,8 @@ Public Class HttpTcpClient
             '处理需要添加的cookie
             If Not String.IsNullOrEmpty(.Cookie) Then
                 ' A pair is matched only when its name has at least two and its value at least
-                ' four non-whitespace characters.
-                Dim _tmpmatch As Match = Regex.Match(.Cookie, "(?<Key>[\S]{2,})=(?<value>[\S]{4,})[\;]{0,1}")
+                ' four characters other than whitespace and semicolons.
+                Dim _tmpmatch As Match = Regex.Match(.Cookie, "(?<Key>[^\s;=]{2,})=(?<value>[^\s;]{4,})[\;]{0,1}")
                 While _tmpmatch.Success
                     Dim tmpkeyname = _tmpmatch.Groups("Key").Value
                     Dim tmpvalue = _tmpmatch.Groups("value").Value
@@ -379,7 +373,7 @@ Public Class HttpTcpClient
                         If _CookieString.Length > 0 Then _CookieString += "; "
                         _CookieString += String.Format("{0}={1}", tmpkeyname, tmpvalue)
                     ElseIf CookieMatchesHost(_CookiesList.Item(tmpkeyname), _HttpTask.URI.Host) Then
-                        _CookieString = Regex.Replace(_CookieString, "\s+" & tmpkeyname.Replace("*", "\*") & "=[^;]+", String.Format("{0}={1}", tmpkeyname, tmpvalue))
+                        _CookieString = Regex.Replace(_CookieString, "(?<=^|\s)" & tmpkeyname.Replace("*", "\*") & "=[^;]+", String.Format("{0}={1}", tmpkeyname, tmpvalue))
                         _CookiesList.Item(tmpkeyname).Value = tmpvalue
                     Else
                         If _CookieString.Length > 0 Then _CookieString += "; "
@@ -393,7 +387,7 @@ Public Class HttpTcpClient
             End If
             ' The blank line that ends the header, before the post data.
             sb.Append(vbCrLf)
-            If Not String.IsNullOrEmpty(.Postdata) Then sb.Append(.Postdata)
+            If .Method.ToUpper = "POST" AndAlso Not String.IsNullOrEmpty(.Postdata) Then sb.Append(.Postdata)
             Return Encode.GetBytes(sb.ToString)
         End With
     End Function
@@ -411,11 +405,11 @@ Public Class HttpTcpClient
 
     Private Sub RefreshCookieList(ByVal headerText As String, ByVal HostAddress As String)
         '描述:截获所有的Cookies
-        Match = Regex.Match(headerText, "(?<=Set-Cookie:[ ]).+", RegexOptions.IgnoreCase)
+        Dim Match As Match = Regex.Match(headerText, "(?<=Set-Cookie:[ ]).+", RegexOptions.IgnoreCase)
         While (Match.Success)
-            ' Only a name=value pair followed directly by a " path=" attribute is captured:
-            ' "sid=abc; path=/" gives Key sid, Value abc and path "/".
-            Dim submatch = Regex.Match(Match.Value, "(?<Key>[^=;]+)=(?<Value>[^;]+)[;]{0,1}([ ]path=(?<path>[^;\s]+)[;]{0,1})", RegexOptions.IgnoreCase)
+            ' The line's leading name=value pair and its path attribute, if any, are captured:
+            ' "sid=abc; expires=...; path=/" gives Key sid, Value abc and path "/".
+            Dim submatch = Regex.Match(Match.Value, "^(?<Key>[^=;\s]+)=(?<Value>[^;\r\n]+)(.*?;\s*path=(?<path>[^;\s]+))?", RegexOptions.IgnoreCase)
 
             While submatch.Success
                 SaveOneCookie(submatch.Groups("Key").Value, submatch.Groups("Value").Value, submatch.Groups("path").Value, HostAddress)

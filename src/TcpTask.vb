@@ -21,7 +21,7 @@ Friend Class TcpTask
     Private disposed As Boolean = False
     ''' <summary>
     ''' Set by waitDoneStop from whichever callback finishes or fails, and reset by StartTask just
-    ''' before it waits.
+    ''' before it connects.
     ''' </summary>
     Private waitDone As New ManualResetEvent(False)
 
@@ -94,9 +94,9 @@ Friend Class TcpTask
                 With Me.HttpResult.HttpTaskSource.URI
                     client.ReceiveTimeout = Me.HttpResult.HttpTaskSource.ReadWriteTimeout
                     client.SendTimeout = Me.HttpResult.HttpTaskSource.Timeout
-                    client.BeginConnect(If(String.IsNullOrEmpty(ProxyIP), .Host, ProxyIP), If(String.IsNullOrEmpty(ProxyIP), .Port, ProxyPort), New AsyncCallback(AddressOf ConnectCallback), client)
                     Me.HttpResult.Html = "正在尝试连接…… "
                     waitDone.Reset()
+                    client.BeginConnect(If(String.IsNullOrEmpty(ProxyIP), .Host, ProxyIP), If(String.IsNullOrEmpty(ProxyIP), .Port, ProxyPort), New AsyncCallback(AddressOf ConnectCallback), client)
                     ' If the timeout elapses first, the client is closed anyway, and Html keeps
                     ' whatever text the callbacks had written by then.
                     waitDone.WaitOne(Me.HttpResult.HttpTaskSource.Timeout, True)
@@ -142,6 +142,7 @@ Friend Class TcpTask
         Try
             client.Client.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, New AsyncCallback(AddressOf SendCallback), client)
         Catch ex As Exception
+            Me.HttpResult.Html = Me.HttpResult.Html & "发送请求失败：" & ex.Message & vbCrLf
             waitDoneStop()
         End Try
     End Sub
@@ -151,6 +152,7 @@ Friend Class TcpTask
             Dim bytesSend As Integer = client.Client.EndSend(ar)
             Receive(client)
         Catch ex As Exception
+            Me.HttpResult.Html = Me.HttpResult.Html & "发送请求失败：" & ex.Message & vbCrLf
             waitDoneStop()
         End Try
     End Sub
