@@ -284,7 +284,7 @@ Public Class HttpTcpClient
 #Region "GetHeaderBytes生成报文头"
     ''' <summary>
     ''' Builds the whole request as one string—request line, headers, proxy authorization, custom
-    ''' headers, Cookie line, then post data—and encodes it with Encode.
+    ''' headers, Cookie line, then a POST's post data—and encodes it with Encode.
     ''' </summary>
     Private Function GetHeaderBytes(ByRef _HttpTask As HttpTask) As Byte()
         With _HttpTask
