@@ -37,5 +37,5 @@ Public Class HttpTask
     End Property
 
     ''' <summary>The replies counted so far by HttpTcpClient while it runs the task.</summary>
-    Public _ThreadOnindex As Integer
+    Public ReplyCount As Integer
 End Class

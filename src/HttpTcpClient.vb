@@ -50,10 +50,10 @@ Public Class HttpTcpClient
             If _HttpTaskHandles.ContainsKey(_HttpTask.TaskKey) Then
                 _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = True
 
-                ' Every thread receives the same HttpTask instance; _ThreadOnindex counts the
+                ' Every thread receives the same HttpTask instance; ReplyCount counts the
                 ' threads' replies, and the one that reaches ThreadRunCount clears IsBusy. With a
                 ' count of 0 the loop never runs and IsBusy stays True.
-                _HttpTask._ThreadOnindex = 0
+                _HttpTask.ReplyCount = 0
                 For index = 1 To _HttpTask.ThreadRunCount
                     Dim t As New ParameterizedThreadStart(Sub(ByVal state As Object)
                                                               AcceptConnect(CType(state, HttpTask))
@@ -107,7 +107,7 @@ Public Class HttpTcpClient
                     If IsNothing(_Result.Html) Then
                         _Result.Html = "NULL"
                     End If
-                    If Interlocked.Increment(._ThreadOnindex) = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
+                    If Interlocked.Increment(.ReplyCount) = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
                     If Not IsNothing(_HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent.Invoke(_Result)
                 Else
 
@@ -137,7 +137,7 @@ Public Class HttpTcpClient
                 ' On any failure the exception text is delivered to TaskCompleteEvent as the Html
                 ' of the result.
                 _Result.Html = "_HttpTask.Request Bug " & ex.Message
-                If Interlocked.Increment(._ThreadOnindex) = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
+                If Interlocked.Increment(.ReplyCount) = .ThreadRunCount Then _HttpTaskHandles(_HttpTask.TaskKey).IsBusy = False
                 If Not IsNothing(_HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_HttpTask.TaskKey).TaskCompleteEvent.Invoke(_Result)
             End Try
         End With
@@ -275,9 +275,9 @@ Public Class HttpTcpClient
             _Result.HeaderText &= "Cookie读取失败 " & ex.Message
         End Try
 
-        ' IsBusy is cleared only by the reply that brings _ThreadOnindex to ThreadRunCount,
+        ' IsBusy is cleared only by the reply that brings ReplyCount to ThreadRunCount,
         ' while TaskCompleteEvent is raised for every response that arrives.
-        If Interlocked.Increment(_Result.HttpTaskSource._ThreadOnindex) = _Result.HttpTaskSource.ThreadRunCount Then _HttpTaskHandles(_Result.HttpTaskSource.TaskKey).IsBusy = False
+        If Interlocked.Increment(_Result.HttpTaskSource.ReplyCount) = _Result.HttpTaskSource.ThreadRunCount Then _HttpTaskHandles(_Result.HttpTaskSource.TaskKey).IsBusy = False
         If Not IsNothing(_HttpTaskHandles(_Result.HttpTaskSource.TaskKey).TaskCompleteEvent) Then _HttpTaskHandles(_Result.HttpTaskSource.TaskKey).TaskCompleteEvent.Invoke(_Result)
     End Sub
 
