@@ -243,15 +243,15 @@ Public Class HttpTcpClient
                     ' MemoryStream it wraps; _sm is reassigned to a new output stream first.
                     Using compressedzipStream As New GZipStream(_sm, CompressionMode.Decompress)
                         _sm = New MemoryStream()
-                        Dim quartetBuffer As Integer = 512
-                        Dim tempBytes As Byte() = New Byte(quartetBuffer - 1) {}
+                        Dim bufferSize As Integer = 512
+                        Dim tempBytes As Byte() = New Byte(bufferSize - 1) {}
                         ' Reads in 512-byte chunks until a zero-length read.
                         While True
-                            Dim contentLength As Integer = compressedzipStream.Read(tempBytes, 0, quartetBuffer)
-                            If contentLength = 0 Then
+                            Dim bytesRead As Integer = compressedzipStream.Read(tempBytes, 0, bufferSize)
+                            If bytesRead = 0 Then
                                 Exit While
                             End If
-                            _sm.Write(tempBytes, 0, contentLength)
+                            _sm.Write(tempBytes, 0, bytesRead)
                         End While
                         GetbodyText = _sm.ToArray
                         _Result.ResultByte = GetbodyText
