@@ -256,9 +256,6 @@ Public Class HttpTcpClient
                         GetbodyText = _sm.ToArray
                         _Result.ResultByte = GetbodyText
                         _Result.Html = Encode.GetString(GetbodyText)
-                        compressedzipStream.Close()
-                        compressedzipStream.Dispose()
-
                     End Using
                 Catch ex As Exception
                     ' On a decode failure the still-compressed text in Html is kept and the error
