@@ -63,9 +63,6 @@ Public Class HttpTcpClient
                     th.Start(_HttpTask)
                 Next
             End If
-            ' Clears only this local parameter; the started threads keep their own reference to
-            ' the task.
-            _HttpTask = Nothing
 
         Catch ex As Exception
 
@@ -588,7 +585,6 @@ Public Class HttpTcpClient
             Return GetPage
 
         End Try
-        XMLHTTP = Nothing
     End Function
 
 #End Region
