@@ -162,7 +162,7 @@ Friend Class TcpTask
             state.workSocket = client
             ' Each read fills at most 512 bytes of the state buffer, and ReceiveCallback appends
             ' those bytes to the state stream.
-            client.Client.BeginReceive(state.buffer, 0, 512, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), state)
+            client.Client.BeginReceive(state.buffer, 0, state.buffer.Length, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), state)
         Catch ex As Exception
             Me.HttpResult.Html = Me.HttpResult.Html & "接受返回信息失败：" & ex.Message & vbCrLf
             waitDoneStop()
@@ -219,7 +219,7 @@ Friend Class TcpTask
             ' Reading continues while data is still arriving and either no total is known or fewer
             ' bytes have been counted than the total.
             If bytesReceive > 0 AndAlso (ReceiveTotalLength = -1 OrElse ReceiveLength < ReceiveTotalLength) Then
-                client.Client.BeginReceive(state.buffer, 0, 512, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), state)
+                client.Client.BeginReceive(state.buffer, 0, state.buffer.Length, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), state)
             Else
                 Me.HttpResult.ResultByte = state.stream.ToArray
                 Me.HttpResult.Html = Me.Encode.GetString(state.stream.ToArray)
