@@ -149,7 +149,7 @@ Friend Class TcpTask
     Private Sub SendCallback(ByVal ar As IAsyncResult)
         Try
             Dim client As TcpClient = ar.AsyncState
-            Dim bytesSend As Integer = client.Client.EndSend(ar)
+            client.Client.EndSend(ar)
             Receive(client)
         Catch ex As Exception
             Me.HttpResult.Html = Me.HttpResult.Html & "发送请求失败：" & ex.Message & vbCrLf
@@ -199,7 +199,7 @@ Friend Class TcpTask
                     If m.Groups("1").Value = "" Then
                         ' When the captured text after the colon is empty, only the digits from
                         ' the matched header line are used.
-                        ReceiveContentLength = "" & Regex.Match(m.Value, "\d+").Value
+                        ReceiveContentLength = Regex.Match(m.Value, "\d+").Value
                     Else
                         ReceiveContentLength = m.Groups("1").Value
                     End If
