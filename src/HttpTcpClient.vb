@@ -179,7 +179,7 @@ Public Class HttpTcpClient
 
     ''' <summary>
     ''' Splits the raw response into header text and body bytes, records Set-Cookie values, unzips a
-    ''' gzip body, then clears the handler's busy flag and raises TaskCompleteEvent.
+    ''' gzip body, clears the handler's busy flag at the task's last reply and raises TaskCompleteEvent.
     ''' </summary>
     Public Sub OnResponseReturn(ByRef _Result As HttpResult, _ResponseText As String)
         Try
